@@ -28,7 +28,7 @@ Module Module1
     Sub Main()
         Dim bContinue As Boolean = True
 
-        MideDexPath = Path.GetDirectoryName(Process.GetCurrentProcess().MainModule.FileName)
+        MideDexPath = My.Application.Info.DirectoryPath
         LogFile = MideDexPath & "\ElectronicManifestLog.txt"
 
 
@@ -274,7 +274,7 @@ Module Module1
     Public Function isConnectionAvailable() As Boolean
 
         ' Uri pointing to the Azure status page
-        Dim objAzureUri As New Uri("https://azure.status.microsoft/en-us/status")
+        Dim objAzureUri As New Uri(My.Settings.AzureStatusURL)
 
         Dim objWebReq As WebRequest
         Dim objResp As WebResponse
@@ -475,7 +475,6 @@ Module Module1
                                     Case = 1
                                         Sequencer = Sequence.Rows(0)("Sequence") + 1
                                 End Select
-                                TransmitID = Guid.NewGuid().ToString
                                 Console.Write(vbTab & "- Start:" & Now.ToString("MM/dd/yyyy hh:mm:ss tt"))
                                 Log(vbTab & "- Start:" & Now.ToString("MM/dd/yyyy hh:mm:ss tt"), False)
                                 SDSdb.Update("UPDATE PendingHeader Set TransmitType='PendingManifest',TransmitID='" & TransmitID & "' WHERE ShipDate=#" & DateTime.Parse(y("ShipDate")).ToString("MM/dd/yyyy") & "# AND BFShipperNo='" & y("BFShipperNo") & "' AND ShipperNo='" & y("ShipperNo") & "' AND Void=False AND TransmitType IS NULL")
