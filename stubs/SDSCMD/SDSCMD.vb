@@ -17,6 +17,8 @@ Module SDSCMD
             Return 1
         End If
         Dim Day = Date.ParseExact(DateArg.Substring(6), "yyyyMMdd", Globalization.CultureInfo.InvariantCulture)
+        Dim DayText = Day.ToString("yyyy-MM-dd")
+        Dim OfTheDay = " WHERE Barcode IN (SELECT Barcode FROM Pending.PendingHeader WHERE date(ShipDate)=@Day)"
 
         ' Started as "dir\SDSCMD.exe", Mono takes the folder above as the base directory: the path names this one.
         Dim Folder = Path.GetDirectoryName(Reflection.Assembly.GetExecutingAssembly().Location.Replace("\", "/"))
@@ -25,7 +27,7 @@ Module SDSCMD
             Run(Manifest, "ATTACH DATABASE @Path AS Pending", "@Path", Path.Combine(Folder, "MideDexShip.mdb"))
             Using Transaction = Manifest.BeginTransaction()
                 Dim Pairs As New DataTable
-                Using Command = Sql(Manifest, "SELECT DISTINCT BFShipperNo, ShipperNo FROM Pending.PendingHeader WHERE date(ShipDate)=@Day", "@Day", Day.ToString("yyyy-MM-dd"))
+                Using Command = Sql(Manifest, "SELECT DISTINCT BFShipperNo, ShipperNo FROM Pending.PendingHeader WHERE date(ShipDate)=@Day", "@Day", DayText)
                     Call New SqliteDataAdapter(Command).Fill(Pairs)
                 End Using
                 For Each Pair As DataRow In Pairs.Rows
@@ -35,9 +37,8 @@ Module SDSCMD
                         "@Now", Date.Now.ToString("yyyy-MM-dd HH:mm:ss"))
                 Next
                 For Table = 0 To PendingToHistory.GetUpperBound(0)
-                    Dim OfTheDay = " WHERE Barcode IN (SELECT Barcode FROM Pending.PendingHeader WHERE date(ShipDate)=@Day)"
-                    Run(Manifest, $"INSERT INTO {PendingToHistory(Table, 1)} SELECT * FROM Pending.{PendingToHistory(Table, 0)}" & OfTheDay, "@Day", Day.ToString("yyyy-MM-dd"))
-                    Run(Manifest, $"DELETE FROM Pending.{PendingToHistory(Table, 0)}" & OfTheDay, "@Day", Day.ToString("yyyy-MM-dd"))
+                    Run(Manifest, $"INSERT INTO {PendingToHistory(Table, 1)} SELECT * FROM Pending.{PendingToHistory(Table, 0)}" & OfTheDay, "@Day", DayText)
+                    Run(Manifest, $"DELETE FROM Pending.{PendingToHistory(Table, 0)}" & OfTheDay, "@Day", DayText)
                 Next
                 Transaction.Commit()
             End Using
