@@ -526,6 +526,8 @@ Module Module1
                         SDSPsi.Arguments = "/date:" & DateTime.Parse(MainRow("ShipDate")).ToString("yyyyMMdd") & " /AUTO-EOD /em /ALLOWGUI /TRANSMITID:" & EODGuid
 
                         Dim SDSProcess As Process = System.Diagnostics.Process.Start(SDSPsi)
+                        SDSProcess.BeginOutputReadLine()
+                        SDSProcess.BeginErrorReadLine()
                         Console.Write(vbTab & "- Start:" & Now.ToString("MM/dd/yyyy hh:mm:ss tt"))
                         Log(vbTab & "- Start:" & Now.ToString("MM/dd/yyyy hh:mm:ss tt"), False)
                         SDSProcess.WaitForExit()
@@ -739,7 +741,11 @@ Module Module1
                     Dim messageFromServer As String = objResp.ReadToEnd()
                     objResp.Close()
 
-                    Dim objerr As JObject = JObject.Parse(messageFromServer)
+                    Dim objerr As Object = messageFromServer
+                    Try
+                        objerr = JObject.Parse(messageFromServer)
+                    Catch exJson As JsonReaderException
+                    End Try
                     Console.WriteLine(objerr.ToString())
 
                     Log(" - Error Code: " & ErrInfo.StatusCode.ToString, True)
@@ -910,7 +916,7 @@ Module Module1
                 jsonWriter.WritePropertyName("ManifestFileB64")
                 If ResultsStr = "" Then ResultsStr = ResultsStr & vbCrLf
                 Dim myString As String = ResultsStr
-                Dim ansiBytes As Byte() = System.Text.Encoding.ASCII.GetBytes(myString)
+                Dim ansiBytes As Byte() = System.Text.Encoding.Default.GetBytes(myString)
                 Dim ansiString As String = Convert.ToBase64String(ansiBytes)
 
                 jsonWriter.WriteValue(ansiString)
@@ -1000,7 +1006,11 @@ Module Module1
                         Dim messageFromServer As String = objResp.ReadToEnd()
                         objResp.Close()
 
-                        Dim objerr As JObject = JObject.Parse(messageFromServer)
+                        Dim objerr As Object = messageFromServer
+                        Try
+                            objerr = JObject.Parse(messageFromServer)
+                        Catch exJson As JsonReaderException
+                        End Try
                         Console.WriteLine(objerr.ToString())
 
                         Log(" - Error Code: " & ErrInfo.StatusCode.ToString, True)
@@ -1175,7 +1185,11 @@ Module Module1
                         Dim messageFromServer As String = objResp.ReadToEnd()
                         objResp.Close()
 
-                        Dim objerr As JObject = JObject.Parse(messageFromServer)
+                        Dim objerr As Object = messageFromServer
+                        Try
+                            objerr = JObject.Parse(messageFromServer)
+                        Catch exJson As JsonReaderException
+                        End Try
                         Console.WriteLine(objerr.ToString())
 
                         Log(" - Error Code: " & ErrInfo.StatusCode.ToString, True)
@@ -1285,7 +1299,11 @@ Module Module1
                 Dim messageFromServer As String = objResp.ReadToEnd()
                 objResp.Close()
 
-                Dim objerr As JObject = JObject.Parse(messageFromServer)
+                Dim objerr As Object = messageFromServer
+                Try
+                    objerr = JObject.Parse(messageFromServer)
+                Catch exJson As JsonReaderException
+                End Try
                 Console.WriteLine(objerr.ToString())
 
                 Log(" - Error Code: " & ErrInfo.StatusCode.ToString, True)
@@ -1301,5 +1319,6 @@ Module Module1
 
         End Try
 
+        Return DateTime.Parse("01/01/2020 12:00:00 AM")
     End Function
 End Module

@@ -48,8 +48,9 @@ Public Class ApiTests
 
     <Fact>
     Public Sub ManifestsAreSentAsCsvOrLeftOpenOnAnError()
-        Using Api As New ApiStandIn("100001"), Folder As New ProgramFolder(Api.Url), Refused As New ProgramFolder(Api.Url, "WRONG")
-            For Each Program In {Folder, Refused}
+        Using Api As New ApiStandIn("100001"), Folder As New ProgramFolder(Api.Url), Refused As New ProgramFolder(Api.Url, "WRONG"),
+              Gateway As New DownGateway, Behind As New ProgramFolder(Gateway.Url)
+            For Each Program In {Folder, Refused, Behind}
                 Program.AddPackage("C1", Yesterday.ToString("yyyy-MM-dd 00:00:00"), "200001")
                 Program.AddPackage("C2", Yesterday.ToString("yyyy-MM-dd 00:00:00"), "200002", Void:=True)
                 Program.Run()
@@ -67,6 +68,11 @@ Public Class ApiTests
             Assert.Equal(0L, Refused.Rows("Manifest", "SELECT count(*) FROM ElectronicTransmissions WHERE Completed IS NOT NULL").Rows(0)(0))
             Assert.Contains("--- Transmit Manifest Error --- ", Refused.Read("ElectronicManifestLog.txt"))
             Assert.Contains(" - Error Code: Unauthorized", Refused.Read("ElectronicManifestLog.txt"))
+
+            ' An error page that is no JSON is logged, and the run goes on to its end.
+            Assert.Equal(0L, Behind.Rows("Manifest", "SELECT count(*) FROM ElectronicTransmissions WHERE Completed IS NOT NULL").Rows(0)(0))
+            Assert.Contains("<h1>502 Bad Gateway</h1>", Behind.Read("ElectronicManifestLog.txt"))
+            Assert.Contains("----------------END---------------", Behind.Read("ElectronicManifestLog.txt"))
         End Using
     End Sub
 

@@ -24,4 +24,14 @@ Public Class EodTests
             Assert.Equal(2L, Folder.Rows("Manifest", "SELECT count(*) FROM [Header] JOIN ElectronicTransmissions USING (TransmitID) WHERE ElectronicTransmissions.TransmitType='PendingManifest'").Rows(0)(0))
         End Using
     End Sub
+
+    <Fact>
+    Public Sub ABusyDayIsClosedAsWell()
+        Using Folder As New ProgramFolder
+            Folder.Exec("MideDexShip", "WITH RECURSIVE N(i) AS (SELECT 1 UNION ALL SELECT i + 1 FROM N WHERE i < 1500) " &
+                        $"INSERT INTO PendingHeader (Barcode, ShipDate, BFShipperNo, ShipperNo) SELECT 'B' || i, '{Date.Today.AddDays(-1):yyyy-MM-dd} 00:00:00', '100001', '200001' FROM N")
+            Folder.Run()
+            Assert.Equal(1500L, Folder.Rows("Manifest", "SELECT count(*) FROM [Header]").Rows(0)(0))
+        End Using
+    End Sub
 End Class

@@ -26,9 +26,11 @@ Public Class ProgramFolder
             {.UseShellExecute = False, .RedirectStandardOutput = True, .WorkingDirectory = Path.GetTempPath()}
         Info.EnvironmentVariables("MONO_IOMAP") = "all"
         Using Program = Process.Start(Info)
-            Dim Output = Program.StandardOutput.ReadToEnd()
-            Program.WaitForExit()
-            Return Output
+            Dim Output = Program.StandardOutput.ReadToEndAsync()
+            Dim Finished = Program.WaitForExit(60000)
+            If Not Finished Then Program.Kill()
+            Assert.True(Finished, "The program did not finish within a minute.")
+            Return Output.Result
         End Using
     End Function
 

@@ -4,7 +4,7 @@
 '''     SDSCMD.exe /date:yyyyMMdd /AUTO-EOD [/em /ALLOWGUI /TRANSMITID:id]
 ''' In the MideDexShip.mdb and Manifest.mdb beside it, it adds an AUTO-EOD transmission for each pair of
 ''' BFShipperNo and ShipperNo among that day's pending packages, then moves the day's packages from the
-''' pending tables into the history tables, as a closed day's shipments are kept.
+''' pending tables into the history tables, as a closed day's shipments are kept. It reports each package it closes.
 ''' </summary>
 Module SDSCMD
     ReadOnly PendingToHistory As String(,) = {{"PendingShipTo", "ShipTo"}, {"PendingShipFrom", "ShipFrom"},
@@ -22,6 +22,7 @@ Module SDSCMD
 
         ' Started as "dir\SDSCMD.exe", Mono takes the folder above as the base directory: the path names this one.
         Dim Folder = Path.GetDirectoryName(Reflection.Assembly.GetExecutingAssembly().Location.Replace("\", "/"))
+        Dim Packages As New DataTable
         Using Manifest As New SqliteConnection("Data Source=" & Path.Combine(Folder, "Manifest.mdb"))
             Manifest.Open()
             Run(Manifest, "ATTACH DATABASE @Path AS Pending", "@Path", Path.Combine(Folder, "MideDexShip.mdb"))
@@ -29,6 +30,9 @@ Module SDSCMD
                 Dim Pairs As New DataTable
                 Using Command = Sql(Manifest, "SELECT DISTINCT BFShipperNo, ShipperNo FROM Pending.PendingHeader WHERE date(ShipDate)=@Day", "@Day", DayText)
                     Call New SqliteDataAdapter(Command).Fill(Pairs)
+                End Using
+                Using Command = Sql(Manifest, "SELECT Barcode, BFShipperNo, ShipperNo FROM Pending.PendingHeader WHERE date(ShipDate)=@Day", "@Day", DayText)
+                    Call New SqliteDataAdapter(Command).Fill(Packages)
                 End Using
                 For Each Pair As DataRow In Pairs.Rows
                     Run(Manifest, "INSERT INTO ElectronicTransmissions (TransmitID, TransmitType, ShipDate, ShipFromShipper, BillToShipper, CreatedTime) " &
@@ -42,6 +46,9 @@ Module SDSCMD
                 Next
                 Transaction.Commit()
             End Using
+            For Each Package As DataRow In Packages.Rows
+                Console.WriteLine($"Package {Package("Barcode")} from {Package("BFShipperNo")} to {Package("ShipperNo")}: closed on {Day:MM/dd/yyyy}")
+            Next
         End Using
         Return 0
     End Function
