@@ -741,11 +741,7 @@ Module Module1
                     Dim messageFromServer As String = objResp.ReadToEnd()
                     objResp.Close()
 
-                    Dim objerr As Object = messageFromServer
-                    Try
-                        objerr = JObject.Parse(messageFromServer)
-                    Catch exJson As JsonReaderException
-                    End Try
+                    Dim objerr As Object = ParseErrorBody(messageFromServer)
                     Console.WriteLine(objerr.ToString())
 
                     Log(" - Error Code: " & ErrInfo.StatusCode.ToString, True)
@@ -1006,11 +1002,7 @@ Module Module1
                         Dim messageFromServer As String = objResp.ReadToEnd()
                         objResp.Close()
 
-                        Dim objerr As Object = messageFromServer
-                        Try
-                            objerr = JObject.Parse(messageFromServer)
-                        Catch exJson As JsonReaderException
-                        End Try
+                        Dim objerr As Object = ParseErrorBody(messageFromServer)
                         Console.WriteLine(objerr.ToString())
 
                         Log(" - Error Code: " & ErrInfo.StatusCode.ToString, True)
@@ -1185,11 +1177,7 @@ Module Module1
                         Dim messageFromServer As String = objResp.ReadToEnd()
                         objResp.Close()
 
-                        Dim objerr As Object = messageFromServer
-                        Try
-                            objerr = JObject.Parse(messageFromServer)
-                        Catch exJson As JsonReaderException
-                        End Try
+                        Dim objerr As Object = ParseErrorBody(messageFromServer)
                         Console.WriteLine(objerr.ToString())
 
                         Log(" - Error Code: " & ErrInfo.StatusCode.ToString, True)
@@ -1204,6 +1192,15 @@ Module Module1
             Next R
         Loop
 
+    End Function
+
+    ' An error body that is no JSON, such as a gateway's HTML page, is kept as it came.
+    Private Function ParseErrorBody(messageFromServer As String) As Object
+        Try
+            Return JObject.Parse(messageFromServer)
+        Catch ex As JsonReaderException
+            Return messageFromServer
+        End Try
     End Function
 
     Private Function Log(TextString As String, SendLine As Boolean)
@@ -1299,11 +1296,7 @@ Module Module1
                 Dim messageFromServer As String = objResp.ReadToEnd()
                 objResp.Close()
 
-                Dim objerr As Object = messageFromServer
-                Try
-                    objerr = JObject.Parse(messageFromServer)
-                Catch exJson As JsonReaderException
-                End Try
+                Dim objerr As Object = ParseErrorBody(messageFromServer)
                 Console.WriteLine(objerr.ToString())
 
                 Log(" - Error Code: " & ErrInfo.StatusCode.ToString, True)

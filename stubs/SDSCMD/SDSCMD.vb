@@ -27,14 +27,10 @@ Module SDSCMD
             Manifest.Open()
             Run(Manifest, "ATTACH DATABASE @Path AS Pending", "@Path", Path.Combine(Folder, "MideDexShip.mdb"))
             Using Transaction = Manifest.BeginTransaction()
-                Dim Pairs As New DataTable
-                Using Command = Sql(Manifest, "SELECT DISTINCT BFShipperNo, ShipperNo FROM Pending.PendingHeader WHERE date(ShipDate)=@Day", "@Day", DayText)
-                    Call New SqliteDataAdapter(Command).Fill(Pairs)
-                End Using
                 Using Command = Sql(Manifest, "SELECT Barcode, BFShipperNo, ShipperNo FROM Pending.PendingHeader WHERE date(ShipDate)=@Day", "@Day", DayText)
                     Call New SqliteDataAdapter(Command).Fill(Packages)
                 End Using
-                For Each Pair As DataRow In Pairs.Rows
+                For Each Pair As DataRow In Packages.DefaultView.ToTable(True, "BFShipperNo", "ShipperNo").Rows
                     Run(Manifest, "INSERT INTO ElectronicTransmissions (TransmitID, TransmitType, ShipDate, ShipFromShipper, BillToShipper, CreatedTime) " &
                         "VALUES (@ID, 'AUTO-EOD', @ShipDate, @ShipFrom, @BillTo, @Now)", "@ID", Guid.NewGuid().ToString().ToUpper(),
                         "@ShipDate", Day.ToString("yyyy-MM-dd HH:mm:ss"), "@ShipFrom", Pair("BFShipperNo"), "@BillTo", Pair("ShipperNo"),
