@@ -237,7 +237,7 @@ Module Module1
 
     End Sub
 
-    Private Function dtTableToCSVString(dt As DataTable, Optional headers As Boolean = True, Optional delim As String = ",")
+    Private Function dtTableToCSVString(dt As DataTable, Optional headers As Boolean = True, Optional delim As String = ",") As String
         Dim sa As String
         Dim i As Integer = 0
         If headers Then
@@ -391,7 +391,7 @@ Module Module1
         Return True
     End Function
 
-    Private Function ProcessManifest()
+    Private Sub ProcessManifest()
         Dim bContinue As Boolean = True
 
         Dim DT As New DataTable
@@ -490,10 +490,10 @@ Module Module1
             Next VoidR
         Loop
 
-    End Function
+    End Sub
 
 
-    Private Function ProcessEOD()
+    Private Sub ProcessEOD()
 
         Dim Controller As New DataTable
         Dim DT As New DataTable
@@ -546,9 +546,9 @@ Module Module1
 
         Loop
 
-    End Function
+    End Sub
 
-    Private Function RetransmitManifest()
+    Private Sub RetransmitManifest()
 
         Dim DT As New DataTable
         Dim Sequence As Long = 1
@@ -762,10 +762,10 @@ Module Module1
 
             End Try
         End If
-    End Function
+    End Sub
 
 
-    Private Function TransmitManifest()
+    Private Sub TransmitManifest()
 
         Dim DT As New DataTable
 
@@ -1018,9 +1018,9 @@ Module Module1
         Loop
 
 
-    End Function
+    End Sub
 
-    Private Function TransmitEOD()
+    Private Sub TransmitEOD()
         Dim bContinue As Boolean = True
         Dim DT As New DataTable
 
@@ -1192,7 +1192,7 @@ Module Module1
             Next R
         Loop
 
-    End Function
+    End Sub
 
     ' An error body that is no JSON, such as a gateway's HTML page, is kept as it came.
     Private Function ParseErrorBody(messageFromServer As String) As Object
@@ -1203,7 +1203,7 @@ Module Module1
         End Try
     End Function
 
-    Private Function Log(TextString As String, SendLine As Boolean)
+    Private Sub Log(TextString As String, SendLine As Boolean)
         Dim bContinue As Boolean = True
         Try
             fw = My.Computer.FileSystem.OpenTextFileWriter(LogFile, True)
@@ -1217,9 +1217,9 @@ Module Module1
         Catch ex As Exception
             Console.WriteLine("Unable to write to log: " & LogFile)
         End Try
-    End Function
+    End Sub
 
-    Private Function PurgeLog()
+    Private Sub PurgeLog()
         'Make sure Log doesn't get out of hand 10000 Lines
         Try
             If File.Exists(LogFile) Then
@@ -1238,7 +1238,7 @@ Module Module1
         Catch ex As Exception
 
         End Try
-    End Function
+    End Sub
     Private Function GetServerTime() As Date
         Dim strUrl As String = AzureURL & "/" & APIVersion & "/retransmitquery?shippernumber=" & ShipperNumber
 
