@@ -26,8 +26,6 @@ Module Module1
     Public ConnectionKey As String = ""
 
     Sub Main()
-        Dim bContinue As Boolean = True
-
         MideDexPath = My.Application.Info.DirectoryPath
         LogFile = MideDexPath & "\ElectronicManifestLog.txt"
 
@@ -166,7 +164,7 @@ Module Module1
 
                 Console.WriteLine(Now.ToString & " - No Internet")
             Else
-                If ConnectionAvailable = bContinue Then
+                If ConnectionAvailable = True Then
                     Console.WriteLine(" - Ok")
                     Log("Internet - Ok", True)
                 End If
@@ -392,8 +390,6 @@ Module Module1
     End Function
 
     Private Sub ProcessManifest()
-        Dim bContinue As Boolean = True
-
         Dim DT As New DataTable
         Dim dt2 As New DataTable
         Dim FromToTimes As New DataTable
@@ -430,7 +426,7 @@ Module Module1
                         End Select
                     End If
                 End If
-                If ProcessDelta = bContinue Then
+                If ProcessDelta = True Then
                     ManifestDB.DT("DELETE * from ElectronicTransmissions where TransmitType='AutoManifest' and ShipDate=#" & DateTime.Parse(VoidR("ShipDate")).ToString("MM/dd/yyyy") & "# AND CreatedTime<#" & Now.AddMinutes(-30).ToString("MM/dd/yyyy hh:mm:ss tt") & "#")
 
                     dt2 = ManifestDB.DT("SELECT * from ElectronicTransmissions where TransmitType='AutoManifest' and ShipDate=#" & DateTime.Parse(VoidR("ShipDate")).ToString("MM/dd/yyyy") & "#")
@@ -1021,7 +1017,6 @@ Module Module1
     End Sub
 
     Private Sub TransmitEOD()
-        Dim bContinue As Boolean = True
         Dim DT As New DataTable
 
         Dim counter As Integer = 99
@@ -1204,13 +1199,12 @@ Module Module1
     End Function
 
     Private Sub Log(TextString As String, SendLine As Boolean)
-        Dim bContinue As Boolean = True
         Try
             fw = My.Computer.FileSystem.OpenTextFileWriter(LogFile, True)
             Select Case SendLine
                 Case False
                     fw.Write(TextString)
-                Case bContinue
+                Case True
                     fw.WriteLine(TextString)
             End Select
             fw.Close()
