@@ -302,7 +302,7 @@ Module Module1
     End Function
 
     Public Function DatabaseOk() As Boolean
-        Dim Mainversion As Boolean = False
+        Dim ConversionRequired As Boolean = False
         NetworkMideDex = INI.GetKeyValue("Database Filenames", "MideDexShip")
         NetworkManifest = INI.GetKeyValue("Database Filenames", "Manifest")
 
@@ -333,51 +333,49 @@ Module Module1
         DAODatabase = DAOWorkSpace.OpenDatabase(NetworkManifest)
 
         For x As Integer = 0 To DAODatabase.Properties.Count - 1
-            Dim tempStr As String = DAODatabase.Properties(x).Name.ToUpper
-            Select Case tempStr
+            Select Case DAODatabase.Properties(x).Name.ToUpper
                 Case "MIDEDEXSHIP VERSION"
                     LocalVersion = CType(DAODatabase.Properties("MideDexShip Version").Value, String)
                     Dim Parsed() As String = Split(CType(DAODatabase.Properties("MideDexShip Version").Value, String), ".", -1, CompareMethod.Text)
-                    If CLng(Parsed(1)) < 23 Then MainVersion = True
-                    If Not MainVersion Then
+                    If CLng(Parsed(1)) < 23 Then ConversionRequired = True
+                    If Not ConversionRequired Then
                         If CLng(Parsed(1)) = 23 And CLng(Parsed(2)) < 6 Then
-                            MainVersion = True
+                            ConversionRequired = True
                         End If
                     End If
             End Select
         Next
         DAODatabase.Close()
-        If Not Mainversion Then
+        If Not ConversionRequired Then
             Log("Manifest.mdb - Version:" & LocalVersion & " - Ok", True)
         Else
-            If MainVersion = True Then
+            If ConversionRequired = True Then
                 Log("Manifest.mdb - Version:" & LocalVersion & " - Conversion Required", True)
                 Return False
             End If
         End If
 
         LocalVersion = ""
-        Mainversion = False
+        ConversionRequired = False
         DAODatabase = DAOWorkSpace.OpenDatabase(NetworkMideDex)
         For x As Integer = 0 To DAODatabase.Properties.Count - 1
-            Dim tempStr As String = DAODatabase.Properties(x).Name.ToUpper
-            Select Case tempStr
+            Select Case DAODatabase.Properties(x).Name.ToUpper
                 Case "MIDEDEXSHIP VERSION"
                     Dim Parsed() As String = Split(CType(DAODatabase.Properties("MideDexShip Version").Value, String), ".", -1, CompareMethod.Text)
                     LocalVersion = CType(DAODatabase.Properties("MideDexShip Version").Value, String)
-                    If CLng(Parsed(1)) < 23 Then MainVersion = True
-                    If Not MainVersion Then
+                    If CLng(Parsed(1)) < 23 Then ConversionRequired = True
+                    If Not ConversionRequired Then
                         If CLng(Parsed(1)) = 23 And CLng(Parsed(2)) < 6 Then
-                            MainVersion = True
+                            ConversionRequired = True
                         End If
                     End If
             End Select
         Next
         DAODatabase.Close()
-        If Not Mainversion Then
+        If Not ConversionRequired Then
             Log("MideDexShip.mdb - Version:" & LocalVersion & " - Ok", True)
         Else
-            If MainVersion = True Then
+            If ConversionRequired = True Then
                 Log("MideDexShip.mdb - Version:" & LocalVersion & " - Conversion Required", True)
                 Return False
             End If
@@ -1145,8 +1143,7 @@ Module Module1
 
                     If myobj IsNot Nothing Then
                         If myobj("success") IsNot Nothing Then
-                            Dim tempStr As String = myobj("success").ToString
-                            Select Case tempStr
+                            Select Case myobj("success").ToString
                                 Case = CType(True, String)
                                     ManifestDB.Update("Update ElectronicTransmissions set Completed='" & Now().ToString & "',Filename='" & FileName & "' where TransmitID='" & R("TransmitID") & "'")
                                     Console.WriteLine(" - Completed:" & Now.ToString("MM/dd/yyyy hh:mm:ss tt"))
