@@ -489,7 +489,6 @@ Module Module1
 
     Private Sub ProcessEOD()
 
-        Dim Controller As New DataTable
         Dim DT As New DataTable
         Dim CheckFiles As New DataTable
         Dim LastEODShipDate As Date = CType("01/01/2020", Date)
@@ -797,7 +796,6 @@ Module Module1
                         ReferencesTable = "PendingReferences"
                     Case = "History"
                         HeaderTable = "[Header]"
-                        Dim IndexTable As String = "[Index]"
                         ShipToTable = "ShipTo"
                         ShipFromTable = "ShipFrom"
                         ChargesTable = "Charges"
@@ -867,16 +865,11 @@ Module Module1
                     Case = "History"
                         Results = ManifestDB.DT("select " & SqlColumns & " from (((" & HeaderTable & " INNER JOIN " & ChargesTable & " ON " & ChargesTable & ".Barcode=" & HeaderTable & ".Barcode) INNER JOIN " & ShipToTable & " ON " & ShipToTable & ".Barcode=" & HeaderTable & ".Barcode)  INNER JOIN " & ShipFromTable & " ON " & ShipFromTable & ".Barcode=" & HeaderTable & ".Barcode)  INNER JOIN " & ReferencesTable & " ON " & ReferencesTable & ".Barcode=" & HeaderTable & ".Barcode  WHERE " & HeaderTable & ".TransmitID='" & R("TransmitID") & "'")
                 End Select
-                ResultsStr = ""
                 ResultsStr = dtTableToCSVString(Results, False, ",")
 
                 Dim SO As New Text.StringBuilder()
                 Dim writer As New StringWriter(SO)
                 Dim jsonWriter As New JsonTextWriter(writer)
-
-                Dim sb As New System.Text.StringBuilder
-                Dim sw As New System.IO.StringWriter(sb)
-                Dim jwriter As New Newtonsoft.Json.JsonTextWriter(sw)
 
 
                 ' Tell it to format (or indent) the data
@@ -912,16 +905,6 @@ Module Module1
                 jsonWriter.WriteValue(ansiString)
                 jsonWriter.WriteEndObject()
 
-                jwriter.Formatting = Newtonsoft.Json.Formatting.Indented
-                jwriter.WriteStartObject()
-                jwriter.WritePropertyName("shippernumber")
-                jwriter.WriteValue(R("ShipFromShipper"))
-                jwriter.WritePropertyName("ShipDate")
-                jwriter.WriteValue(DateTime.Parse(R("ShipDate")).ToString("yyyy-MM-dd") & "T00:00:01")
-                jwriter.WritePropertyName("ManifestFileName")
-                jwriter.WriteValue(FileName)
-                jwriter.WriteEndObject()
-
 
                 Dim strUrl As String = AzureURL & "/" & APIVersion & "/manifestfilesubmission"
 
@@ -954,11 +937,6 @@ Module Module1
                     sr.Close()
 
                     Dim myobj As JObject = JObject.Parse(Response)
-
-                    Dim objEdited As JObject = JObject.Parse(myobj.ToString())
-                    If objEdited("messages") IsNot Nothing Then
-                        objEdited("messages") = Nothing
-                    End If
 
 
                     If myobj IsNot Nothing Then
@@ -1059,9 +1037,6 @@ Module Module1
                 Dim writer As New StringWriter(SO)
                 Dim jsonWriter As New JsonTextWriter(writer)
 
-                Dim sb As New System.Text.StringBuilder
-                Dim sw As New System.IO.StringWriter(sb)
-                Dim jwriter As New Newtonsoft.Json.JsonTextWriter(sw)
                 ' Tell it to format (or indent) the data
                 jsonWriter.Formatting = Newtonsoft.Json.Formatting.Indented
 
@@ -1091,16 +1066,6 @@ Module Module1
 
                 jsonWriter.WriteValue(ansiString)
                 jsonWriter.WriteEndObject()
-
-                jwriter.Formatting = Newtonsoft.Json.Formatting.Indented
-                jwriter.WriteStartObject()
-                jwriter.WritePropertyName("shippernumber")
-                jwriter.WriteValue(R("ShipFromShipper"))
-                jwriter.WritePropertyName("ShipDate")
-                jwriter.WriteValue(DateTime.Parse(R("ShipDate")).ToString("yyyy-MM-dd") & "T00:00:01")
-                jwriter.WritePropertyName("ManifestFileName")
-                jwriter.WriteValue(FileName)
-                jwriter.WriteEndObject()
 
 
                 Dim strUrl As String = AzureURL & "/" & APIVersion & "/manifestfilesubmission"
@@ -1134,11 +1099,6 @@ Module Module1
                     sr.Close()
 
                     Dim myobj As JObject = JObject.Parse(Response)
-
-                    Dim objEdited As JObject = JObject.Parse(myobj.ToString())
-                    If objEdited("messages") IsNot Nothing Then
-                        objEdited("messages") = Nothing
-                    End If
 
 
                     If myobj IsNot Nothing Then
@@ -1216,7 +1176,6 @@ Module Module1
             If File.Exists(LogFile) Then
                 Dim NumberOfLines As Long = File.ReadAllLines(LogFile).Length
                 If NumberOfLines > 10000 Then
-                    Dim MaxLines As Integer = 10
                     Dim ListOfLines As List(Of String) =
                     System.Linq.Enumerable.ToList(File.ReadAllLines(LogFile))
                     While ListOfLines.Count > 1000
