@@ -41,8 +41,7 @@ Module Module1
         Try
             Dim key As Microsoft.Win32.RegistryKey
             key = Microsoft.Win32.RegistryKey.OpenBaseKey(Microsoft.Win32.RegistryHive.LocalMachine, Microsoft.Win32.RegistryView.Registry64)
-            Dim MachineKey As String = CType(key.OpenSubKey("SOFTWARE\Microsoft\SQMClient").GetValue("MachineId"), String)
-            MachineID = MachineKey
+            MachineID = key.OpenSubKey("SOFTWARE\Microsoft\SQMClient").GetValue("MachineId")
         Catch ex As Exception
         End Try
 
@@ -50,8 +49,7 @@ Module Module1
             Try
                 Dim key As Microsoft.Win32.RegistryKey
                 key = Microsoft.Win32.RegistryKey.OpenBaseKey(Microsoft.Win32.RegistryHive.LocalMachine, Microsoft.Win32.RegistryView.Registry32)
-                Dim MachineKey As String = CType(key.OpenSubKey("SOFTWARE\Wow6432Node\Microsoft\SQMClient").GetValue("MachineId"), String)
-                MachineID = MachineKey
+                MachineID = key.OpenSubKey("SOFTWARE\Wow6432Node\Microsoft\SQMClient").GetValue("MachineId")
             Catch ex As Exception
             End Try
 
@@ -585,12 +583,12 @@ Module Module1
 
                             If myobj("requestmanifestretransmitdates") IsNot Nothing Then
                                 Dim DateArray As JArray = JArray.Parse(myobj("requestmanifestretransmitdates").ToString)
-                                For Each month As JToken In DateArray
+                                For Each RetransmitDate As JToken In DateArray
 
                                     Dim HistoryTime As String = "N/A"
                                     Dim CheckPending As New DataTable
                                     Dim LookupDate As Date = CType("12/31/1969", Date)
-                                    If IsDate(month.ToString()) Then LookupDate = CType(DateTime.Parse(month.ToString).ToString("MM/dd/yyyy"), Date)
+                                    If IsDate(RetransmitDate.ToString()) Then LookupDate = CType(DateTime.Parse(RetransmitDate.ToString).ToString("MM/dd/yyyy"), Date)
                                     Dim dt2 As New DataTable
                                     HistoryTime = "N/A"
                                     CheckPending = SDSdb.DT("select * from PendingHeader where ShipDate=#" & LookupDate.ToString & "#")
@@ -898,8 +896,7 @@ Module Module1
                 jsonWriter.WriteValue(FileName)
                 jsonWriter.WritePropertyName("ManifestFileB64")
                 If ResultsStr = "" Then ResultsStr = ResultsStr & vbCrLf
-                Dim myString As String = ResultsStr
-                Dim ansiBytes As Byte() = System.Text.Encoding.Default.GetBytes(myString)
+                Dim ansiBytes As Byte() = System.Text.Encoding.Default.GetBytes(ResultsStr)
                 Dim ansiString As String = Convert.ToBase64String(ansiBytes)
 
                 jsonWriter.WriteValue(ansiString)
@@ -1000,14 +997,13 @@ Module Module1
             DT = ManifestDB.DT("Select top 1 * from ElectronicTransmissions where (TransmitType='EOD' OR TransmitType='AUTO-EOD') AND (TransmitTime Is null Or TransmitTime < #" & Now.AddMinutes(-30).ToString & "#) And Completed Is NULL Order by CreatedTime ASC")
             counter = DT.Rows.Count
             Dim Sequence As Long
-            Dim Sequence2 As New DataTable
+            Dim LastSequence As New DataTable
 
             For Each R As DataRow In DT.Rows
                 Sequence = 1
-                Sequence2 = New DataTable
-                Sequence2 = ManifestDB.DT("SELECT TOP 1 Sequence from ElectronicTransmissions where ShipDate=#" & DateTime.Parse(R("ShipDate")).ToString("MM/dd/yyyy") & "# AND (TransmitType='PendingVoid' or TransmitType='PendingManifest') AND ShipFromShipper='" & R("ShipFromShipper") & "' AND BillToShipper='" & R("BillToShipper") & "' Order by Sequence Desc")
-                For Each N As DataRow In Sequence2.Rows
-                    If IsDBNull(Sequence2.Rows(0)("Sequence")) Then
+                LastSequence = ManifestDB.DT("SELECT TOP 1 Sequence from ElectronicTransmissions where ShipDate=#" & DateTime.Parse(R("ShipDate")).ToString("MM/dd/yyyy") & "# AND (TransmitType='PendingVoid' or TransmitType='PendingManifest') AND ShipFromShipper='" & R("ShipFromShipper") & "' AND BillToShipper='" & R("BillToShipper") & "' Order by Sequence Desc")
+                For Each N As DataRow In LastSequence.Rows
+                    If IsDBNull(LastSequence.Rows(0)("Sequence")) Then
                         Sequence = Sequence + 1
                     Else
                         Sequence = Sequence + Math.Abs(N("Sequence"))
@@ -1060,8 +1056,7 @@ Module Module1
 
                 jsonWriter.WritePropertyName("ManifestFileB64")
 
-                Dim myString As String = ResultsStr
-                Dim ansiBytes As Byte() = System.Text.Encoding.ASCII.GetBytes(myString)
+                Dim ansiBytes As Byte() = System.Text.Encoding.ASCII.GetBytes(ResultsStr)
                 Dim ansiString As String = Convert.ToBase64String(ansiBytes)
 
                 jsonWriter.WriteValue(ansiString)
