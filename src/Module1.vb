@@ -579,7 +579,7 @@ Module Module1
 
                     Select Case myobj("success").ToString
 
-                        Case CType(True, String)
+                        Case "True"
 
                             If myobj("requestmanifestretransmitdates") IsNot Nothing Then
                                 Dim DateArray As JArray = JArray.Parse(myobj("requestmanifestretransmitdates").ToString)
@@ -711,7 +711,7 @@ Module Module1
                                 Next
                             End If
 
-                        Case = CType(False, String)
+                        Case = "False"
 
                     End Select
 
@@ -941,13 +941,13 @@ Module Module1
 
                             Select Case myobj("success").ToString
 
-                                Case CType(True, String)
+                                Case "True"
                                     ManifestDB.Update("Update ElectronicTransmissions set Completed='" & Now().ToString & "',Filename='" & FileName & "' where TransmitID='" & R("TransmitID") & "'")
 
                                     Console.WriteLine(" - Completed:" & Now.ToString("MM/dd/yyyy hh:mm:ss tt"))
                                     Log(" - Completed:" & Now.ToString("MM/dd/yyyy hh:mm:ss tt"), True)
 
-                                Case CType(False, String)
+                                Case "False"
                                     Console.WriteLine(" - Aborted:" & Now.ToString("MM/dd/yyyy hh:mm:ss tt"))
                                     Log(" - Aborted:" & Now.ToString("MM/dd/yyyy hh:mm:ss tt"), True)
 
@@ -1099,11 +1099,11 @@ Module Module1
                     If myobj IsNot Nothing Then
                         If myobj("success") IsNot Nothing Then
                             Select Case myobj("success").ToString
-                                Case = CType(True, String)
+                                Case = "True"
                                     ManifestDB.Update("Update ElectronicTransmissions set Completed='" & Now().ToString & "',Filename='" & FileName & "' where TransmitID='" & R("TransmitID") & "'")
                                     Console.WriteLine(" - Completed:" & Now.ToString("MM/dd/yyyy hh:mm:ss tt"))
                                     Log(" - Completed:" & Now.ToString("MM/dd/yyyy hh:mm:ss tt"), True)
-                                Case = CType(False, String)
+                                Case = "False"
                                     Console.WriteLine(" - Aborted:" & Now.ToString("MM/dd/yyyy hh:mm:ss tt"))
                                     Log(" - Aborted:" & Now.ToString("MM/dd/yyyy hh:mm:ss tt"), True)
                             End Select
@@ -1212,7 +1212,7 @@ Module Module1
 
                 Select Case myobj("success").ToString
 
-                    Case CType(True, String)
+                    Case "True"
 
                         If myobj("servertime") IsNot Nothing Then
                             If IsDate(myobj("servertime").ToString) Then
@@ -1220,7 +1220,7 @@ Module Module1
                             End If
                         End If
 
-                    Case CType(False, String)
+                    Case "False"
                         Return DateTime.Parse("01/01/2020 12:00:00 AM")
 
                 End Select
